@@ -3,7 +3,6 @@
    the stacking order of the root window's children. */
 #include <string.h>
 #include <X11/Xlib.h>
-#include <X11/Xatom.h>
 
 static int ignore_error(Display *d, XErrorEvent *e) { return 0; }
 
