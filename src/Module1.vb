@@ -14,7 +14,7 @@ Module Module1
     End Function
 
     Private Const GW_HWNDNEXT As Short = 2
-    Private Const HKEY_CLASSES_ROOT As Integer = -2147483648.0#
+    Private Const HKEY_CLASSES_ROOT As Integer = &H80000000
     Private Const KEY_QUERY_VALUE As Integer = 1
     Private Const SW_SHOWNORMAL As Short = 1
     Private Const SW_MAXIMIZE As Short = 3
@@ -36,7 +36,7 @@ Module Module1
         ' inside the first 13, so leftovers from a longer earlier title can't cause a match.
         MyWindowText = New String(Chr(0), 128)
         MyWindowHandle = GetForegroundWindow
-        While (1)
+        While True
             If (MyWindowHandle = 0) Then '自身のウィンドウハンドルがなくなったら抜け出す
                 getSpiritWindow = 0
                 Exit Function
