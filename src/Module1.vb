@@ -30,7 +30,6 @@ Module Module1
     ''' </summary>
     Public Function getSpiritWindow() As Long
         Dim MyWindowHandle As Integer
-        Dim pi As Integer
         Dim MyWindowText As String
         ' The buffer is reused for every window. A title shorter than 13 characters leaves a null
         ' inside the first 13, so leftovers from a longer earlier title can't cause a match.
@@ -42,7 +41,7 @@ Module Module1
                 Exit Function
             End If
 
-            pi = GetWindowText(MyWindowHandle, MyWindowText, 128)
+            GetWindowText(MyWindowHandle, MyWindowText, 128)
             If (Left(MyWindowText, 13) = "M-Draf Spirit") Then
                 getSpiritWindow = MyWindowHandle
                 Exit Function
@@ -84,8 +83,7 @@ Module Module1
             windowHandle = pa(0).MainWindowHandle
             ' MainWindowHandle is 0 while the process has no main window yet.
             If windowHandle > 0 Then
-                Dim iconic = IsIconic(windowHandle)
-                If iconic Then Dim sc = ShowWindow(windowHandle, SW_RESTORE)
+                If IsIconic(windowHandle) Then ShowWindow(windowHandle, SW_RESTORE)
             End If
         Else
             windowHandle = 0
@@ -134,8 +132,7 @@ Module Module1
 
 
         If windowHandle > 0 Then
-            Dim iconic = IsIconic(windowHandle)
-            If iconic Then Dim sc = ShowWindow(windowHandle, SW_RESTORE)
+            If IsIconic(windowHandle) Then ShowWindow(windowHandle, SW_RESTORE)
 
         Else
             MsgBox("MDrafSprのハンドルが取得できませんでした")
