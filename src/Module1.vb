@@ -59,7 +59,7 @@ Module Module1
 
         Dim p As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName("SpiritExec64")
         ' The count includes this process, so more than 1 means another copy is running.
-        Dim IsLoaded = p.Length
+        Dim copyCount = p.Length
 
 
         Dim listCount As Integer = 0
@@ -68,10 +68,10 @@ Module Module1
         ' times.
         Dim nap As Integer = generate.Next(1000)
         ' Waits at most three times, and stops early once the number of copies changes.
-        While IsLoaded > 1 And listCount < 3 '他のspiritExec64が起動中ならば待つ もしも３度で抜ける。（この場合は他のSpirit～に残されるCommandlineの問題になる）
+        While copyCount > 1 And listCount < 3 '他のspiritExec64が起動中ならば待つ もしも３度で抜ける。（この場合は他のSpirit～に残されるCommandlineの問題になる）
             System.Threading.Thread.Sleep(nap)
             p = System.Diagnostics.Process.GetProcessesByName("SpiritExec64")
-            If IsLoaded <> p.Length Then Exit While
+            If copyCount <> p.Length Then Exit While
             listCount = listCount + 1
 
         End While
